@@ -42,6 +42,7 @@ Partial Class frmAutoUpdate
         '
         'bgworkerdownload
         '
+        Me.bgworkerdownload.WorkerReportsProgress = True
         Me.bgworkerdownload.WorkerSupportsCancellation = True
         '
         'frmAutoUpdate

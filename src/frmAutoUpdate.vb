@@ -241,9 +241,9 @@ Public Class frmAutoUpdate
                         output.Write(buffer, 0, bytesRead)
                         position = position + bytesRead
                         If myWebResponse.ContentLength < position Then
-                            ProgBar.Value = Convert.ToInt32(myWebResponse.ContentLength)
+                            bgworkerdownload.ReportProgress(Convert.ToInt32(myWebResponse.ContentLength))
                         Else
-                            ProgBar.Value = Convert.ToInt32(position)
+                            bgworkerdownload.ReportProgress(Convert.ToInt32(position))
                         End If
                     End If
                 Loop Until bytesRead = 0

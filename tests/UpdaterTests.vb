@@ -116,6 +116,30 @@ Public Class UpdaterTests
     End Function
 
     <Fact>
+    Public Sub UpdateInstallsEveryListedFileAndRestartsTheApplication()
+        Dim big(300 * 1024 - 1) As Byte
+        Random.Shared.NextBytes(big)
+        served("big.bin") = big
+        served("app.txt") = Text.Encoding.ASCII.GetBytes("version 2")
+        served("new.txt") = Text.Encoding.ASCII.GetBytes("a new file")
+        File.WriteAllText(Installed("app.txt"), "version 1")
+        File.WriteAllText(Installed("keep.txt"), "kept")
+
+        AwaitExit(Start(ListOf("big.bin", "app.txt", "new.txt"), "app.sh", "keep.txt"), 60)
+
+        For Each name In {"big.bin", "app.txt", "new.txt"}
+            Assert.Equal(served(name), File.ReadAllBytes(Installed(name)))
+        Next
+        Assert.Equal("kept", File.ReadAllText(Installed("keep.txt")))
+        Assert.False(Directory.Exists(Installed("temp")))
+        Dim deadline = DateTime.Now.AddSeconds(10)
+        While Not File.Exists(Installed("started.txt")) AndAlso DateTime.Now < deadline
+            Thread.Sleep(200)
+        End While
+        Assert.Equal("/r", File.ReadAllText(Installed("started.txt")).Trim())
+    End Sub
+
+    <Fact>
     Public Sub FailedDownloadDeletesTheNamedFilesAndKeepsTheInstalledOnes()
         served("app.txt") = Text.Encoding.ASCII.GetBytes("version 2")
         Dim missingFile = ListOf("app.txt", "missing.txt")
