@@ -65,10 +65,12 @@ Public Class frmAutoUpdate
             Dim di As New IO.DirectoryInfo(folderA)
             di.Attributes = IO.FileAttributes.Hidden
             di = Nothing
-            fileslbl.Text = "Files : " & CType(filelist.Count, String)
+            Me.Invoke(Sub() fileslbl.Text = "Files : " & CType(filelist.Count, String))
         Catch ex As Exception
             MsgBox(ex.Message)
             Return False
+        Finally
+            If objResponseA IsNot Nothing Then objResponseA.Close()
         End Try
         Return True
     End Function
@@ -109,7 +111,6 @@ Public Class frmAutoUpdate
                         File.SetAttributes(di & filename, FileAttributes.Normal)
                         File.Replace(filepath, di & filename, Nothing)
                     End If
-                Catch ioex As IOException
                 Catch ex As Exception
                     MsgBox(ex.Message)
 
@@ -169,7 +170,7 @@ Public Class frmAutoUpdate
     Private Sub FileDownloadSizeObtained(ByVal iFileSize As Long)
         'file total size is known
         ProgBar.Value = 0
-        ProgBar.Maximum = Convert.ToInt32(iFileSize)
+        ProgBar.Maximum = Convert.ToInt32(Math.Min(Math.Max(iFileSize, 0), Integer.MaxValue))
         Return
     End Sub
     Private Function CheckBeforeStart() As Boolean
@@ -219,14 +220,14 @@ Public Class frmAutoUpdate
                 mCurrentFile = GetFileName(url)
                 Dim buffer As Byte() = New Byte(256) {}
                 Dim bytesRead As System.Int32 = 0
-                Dim position As System.Int32 = 0
+                Dim position As System.Int64 = 0
                 output = New System.IO.FileStream(saveFileAt, FileMode.Create, FileAccess.Write) ' a new save file stream...
                 'get file
                 Dim myWebRequest As WebRequest
                 myWebRequest = WebRequest.Create(url)
                 Dim myWebResponse As WebResponse = myWebRequest.GetResponse()
                 'update progress bar
-                FileDownloadSizeObtained(myWebResponse.ContentLength)
+                Me.Invoke(Sub() FileDownloadSizeObtained(myWebResponse.ContentLength))
                 Dim myStream As System.IO.Stream = myWebResponse.GetResponseStream()
                 'if no cancellation reported
                 Do
@@ -241,14 +242,15 @@ Public Class frmAutoUpdate
                         output.Write(buffer, 0, bytesRead)
                         position = position + bytesRead
                         If myWebResponse.ContentLength < position Then
-                            bgworkerdownload.ReportProgress(Convert.ToInt32(myWebResponse.ContentLength))
+                            bgworkerdownload.ReportProgress(Convert.ToInt32(Math.Min(myWebResponse.ContentLength, Integer.MaxValue)))
                         Else
-                            bgworkerdownload.ReportProgress(Convert.ToInt32(position))
+                            bgworkerdownload.ReportProgress(Convert.ToInt32(Math.Min(position, Integer.MaxValue)))
                         End If
                     End If
                 Loop Until bytesRead = 0
 
                 myStream.Close()
+                myWebResponse.Close()
                 output.Close()
                 'file download complete
                 erroroccured = False
@@ -264,7 +266,7 @@ Public Class frmAutoUpdate
     End Sub
 
     Private Sub bgworkerdownload_ProgressChanged(ByVal sender As System.Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles bgworkerdownload.ProgressChanged
-        ProgBar.Value = e.ProgressPercentage
+        ProgBar.Value = Math.Min(Math.Max(e.ProgressPercentage, 0), ProgBar.Maximum)
     End Sub
 
     Private Sub bgworkerdownload_RunWorkerCompleted(ByVal sender As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bgworkerdownload.RunWorkerCompleted

@@ -10,6 +10,7 @@ Public Class UpdaterTests
     Private ReadOnly served As New Dictionary(Of String, Byte())
     Private ReadOnly port As Integer
     Private slowFile As String
+    Private unsizedFile As String
     Private requests As Integer
 
     Public Sub New()
@@ -52,7 +53,7 @@ Public Class UpdaterTests
             context.Response.Close()
             Return
         End If
-        context.Response.ContentLength64 = body.Length
+        If name <> unsizedFile Then context.Response.ContentLength64 = body.Length
         Try
             Dim chunk = If(name = slowFile, 1000, body.Length)
             For offset = 0 To body.Length - 1 Step chunk
@@ -122,12 +123,14 @@ Public Class UpdaterTests
         served("big.bin") = big
         served("app.txt") = Text.Encoding.ASCII.GetBytes("version 2")
         served("new.txt") = Text.Encoding.ASCII.GetBytes("a new file")
+        served("unsized.txt") = Text.Encoding.ASCII.GetBytes("sent without its length")
+        unsizedFile = "unsized.txt"
         File.WriteAllText(Installed("app.txt"), "version 1")
         File.WriteAllText(Installed("keep.txt"), "kept")
 
-        AwaitExit(Start(ListOf("big.bin", "app.txt", "new.txt"), "app.sh", "keep.txt"), 60)
+        AwaitExit(Start(ListOf("big.bin", "app.txt", "new.txt", "unsized.txt"), "app.sh", "keep.txt"), 60)
 
-        For Each name In {"big.bin", "app.txt", "new.txt"}
+        For Each name In {"big.bin", "app.txt", "new.txt", "unsized.txt"}
             Assert.Equal(served(name), File.ReadAllBytes(Installed(name)))
         Next
         Assert.Equal("kept", File.ReadAllText(Installed("keep.txt")))
@@ -137,6 +140,13 @@ Public Class UpdaterTests
             Thread.Sleep(200)
         End While
         Assert.Equal("/r", File.ReadAllText(Installed("started.txt")).Trim())
+
+        ' A file that can't be put in place ends the update with an error, not with a restart.
+        File.Delete(Installed("started.txt"))
+        Directory.CreateDirectory(Installed("taken.txt"))
+        served("taken.txt") = served("new.txt")
+        AwaitExit(Start(ListOf("taken.txt"), "app.sh"), 60, answerBoxes:=True)
+        Assert.False(Restarted())
     End Sub
 
     <Fact>
