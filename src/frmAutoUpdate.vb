@@ -8,7 +8,7 @@ Imports System.Threading
 Public Class frmAutoUpdate
     Dim mCurrentFile As String = String.Empty
     Dim filelist As List(Of String)
-    Dim folderA As String
+    Dim tempfolder As String
     Dim filelistpath As String
     Dim appname As String
     Dim filestodelete() As String
@@ -47,22 +47,22 @@ Public Class frmAutoUpdate
         End Try
     End Function
     Private Function LoadListofUpdateFiles() As Boolean
-        Dim objRequestA As WebRequest = Nothing
-        Dim objResponseA As WebResponse = Nothing
-        Dim srA As StreamReader
+        Dim objRequest As WebRequest = Nothing
+        Dim objResponse As WebResponse = Nothing
+        Dim sr As StreamReader
         Try
-            objRequestA = WebRequest.Create(filelistpath)
-            objResponseA = objRequestA.GetResponse()
-            srA = New StreamReader(objResponseA.GetResponseStream())
+            objRequest = WebRequest.Create(filelistpath)
+            objResponse = objRequest.GetResponse()
+            sr = New StreamReader(objResponse.GetResponseStream())
             'Update list from update server file
-            While (Not srA.EndOfStream)
-                filelist.Add(srA.ReadLine().Trim())
+            While (Not sr.EndOfStream)
+                filelist.Add(sr.ReadLine().Trim())
             End While
 
-            srA.Close()
-            srA.Dispose()
-            My.Computer.FileSystem.CreateDirectory(folderA)
-            Dim di As New IO.DirectoryInfo(folderA)
+            sr.Close()
+            sr.Dispose()
+            My.Computer.FileSystem.CreateDirectory(tempfolder)
+            Dim di As New IO.DirectoryInfo(tempfolder)
             di.Attributes = IO.FileAttributes.Hidden
             di = Nothing
             Me.Invoke(Sub() fileslbl.Text = "Files : " & CType(filelist.Count, String))
@@ -70,7 +70,7 @@ Public Class frmAutoUpdate
             MsgBox(ex.Message)
             Return False
         Finally
-            If objResponseA IsNot Nothing Then objResponseA.Close()
+            If objResponse IsNot Nothing Then objResponse.Close()
         End Try
         Return True
     End Function
@@ -101,7 +101,7 @@ Public Class frmAutoUpdate
             Dim filepath As String
             Dim filename As String
             Dim di As String = Application.StartupPath & "\"
-            For Each filepath In My.Computer.FileSystem.GetFiles(folderA)
+            For Each filepath In My.Computer.FileSystem.GetFiles(tempfolder)
                 Try
                     Dim objfile As IO.FileInfo = New FileInfo(filepath)
                     filename = objfile.Name
@@ -115,7 +115,7 @@ Public Class frmAutoUpdate
                     MsgBox(ex.Message)
 
                     Try
-                        My.Computer.FileSystem.DeleteDirectory(folderA, FileIO.DeleteDirectoryOption.DeleteAllContents)
+                        My.Computer.FileSystem.DeleteDirectory(tempfolder, FileIO.DeleteDirectoryOption.DeleteAllContents)
                     Catch ex_S As Exception
 
                     End Try
@@ -135,7 +135,7 @@ Public Class frmAutoUpdate
         End If
 
         Try
-            My.Computer.FileSystem.DeleteDirectory(folderA, FileIO.DeleteDirectoryOption.DeleteAllContents)
+            My.Computer.FileSystem.DeleteDirectory(tempfolder, FileIO.DeleteDirectoryOption.DeleteAllContents)
         Catch ex_S As Exception
         End Try
 
@@ -146,8 +146,8 @@ Public Class frmAutoUpdate
         i = i + 1
 
         Try
-            Dim filename As String() = {1, url, folderA & GetFileNameFromURL(url)}
-            bgworkerdownload.RunWorkerAsync(filename)
+            Dim entries As String() = {1, url, tempfolder & GetFileNameFromURL(url)}
+            bgworkerdownload.RunWorkerAsync(entries)
         Catch ex As Exception
             MessageBox.Show("Error: " & ex.Message)
         End Try
@@ -176,12 +176,12 @@ Public Class frmAutoUpdate
     Private Function CheckBeforeStart() As Boolean
         'Protocal - List file location,Exe Name,Files to delete onsuccess
         'Faulty protocal breaks update and prevents software running
-        Dim objA As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
-        If objA.Count > 0 Then
-            If objA(0).Contains("update-server.example") Then
-                filelistpath = objA(0)
-                appname = objA(1)
-                If objA.Count >= 3 Then filestodelete = Split(objA(2), "|")
+        Dim args As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
+        If args.Count > 0 Then
+            If args(0).Contains("update-server.example") Then
+                filelistpath = args(0)
+                appname = args(1)
+                If args.Count >= 3 Then filestodelete = Split(args(2), "|")
                 Return True
             Else
                 Return False
@@ -197,7 +197,7 @@ Public Class frmAutoUpdate
         If CheckBeforeStart() = False Then End
         ' Add any initialization after the InitializeComponent() call.
         filelist = New List(Of String)
-        folderA = Application.StartupPath & "\" & "temp"
+        tempfolder = Application.StartupPath & "\" & "temp"
         Control.CheckForIllegalCrossThreadCalls = False
     End Sub
 
