@@ -64,8 +64,7 @@ Public Class frmAutoUpdate
             My.Computer.FileSystem.CreateDirectory(tempfolder)
             Dim di As New IO.DirectoryInfo(tempfolder)
             di.Attributes = IO.FileAttributes.Hidden
-            di = Nothing
-            Me.Invoke(Sub() fileslbl.Text = "Files : " & CType(filelist.Count, String))
+            Me.Invoke(Sub() fileslbl.Text = "Files : " & filelist.Count)
         Catch ex As Exception
             MsgBox(ex.Message)
             Return False
@@ -165,13 +164,11 @@ Public Class frmAutoUpdate
         'file download completed
         ProgBar.Value = ProgBar.Maximum
         SendFileToDownload()
-        Return
     End Sub
     Private Sub FileDownloadSizeObtained(ByVal iFileSize As Long)
         'file total size is known
         ProgBar.Value = 0
         ProgBar.Maximum = Convert.ToInt32(Math.Min(Math.Max(iFileSize, 0), Integer.MaxValue))
-        Return
     End Sub
     Private Function CheckBeforeStart() As Boolean
         'Protocal - List file location,Exe Name,Files to delete onsuccess
@@ -289,6 +286,5 @@ Public Class frmAutoUpdate
     Private Sub frmAutoUpdate_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
         Dim entries() As String = {0}
         bgworkerdownload.RunWorkerAsync(entries)
-        Return
     End Sub
 End Class
